@@ -116,9 +116,9 @@ Public Class DownLoadFile
             If oDri.Exists = False Then
                 oDri.Create()
             End If
-            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\ExcelPrint\" & sFileName)) '使用BZip2解压文件
+            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\ExcelPrint\" & sFileName), True) '使用BZip2解压文件
         Else
-            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\" & sFileName)) '使用BZip2解压文件
+            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\" & sFileName), True) '使用BZip2解压文件
         End If
 
     End Sub

@@ -2,7 +2,6 @@
 ' It answers the one SOAP call PChkClientID on the URL prefix given on its command line (a
 ' 127.0.0.1 address): the rows of Units.xml, beside this program, whose JUnitID is the unit asked
 ' for, returned as a DataSet (schema, then diffgram); none when the unit is unknown.
-Imports System.Data
 Imports System.IO
 Imports System.Net
 Imports System.Xml

@@ -20,7 +20,7 @@ Friend Module Server
         Next
         File.WriteAllText(Application.StartupPath & "/Upgrade/TSACC.EXE", "not BZip2")
         Host.PStart(CInt(sPort))
-        Service.PStart("http://127.0.0.1:8090/")
+        Service.PStart(New Uri(Configuration.ConfigurationManager.AppSettings("TSStartUpUrl")).GetLeftPart(UriPartial.Authority) & "/")
     End Sub
 
     ''' <summary>A new install folder whose AStationPara.dat holds the given lines.</summary>

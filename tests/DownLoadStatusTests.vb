@@ -15,7 +15,7 @@ Public Class DownLoadStatusTests
         oStatus.sVersion = "3"
         oStatus.Show()
         Dim dEnd As Date = Now.AddSeconds(60)
-        Do While (oStatus.Controls("btnStop").Text = "停止" Or oStatus.Controls("btnStop").Text = "Stop") And Now < dEnd
+        Do While Not oStatus.IsDisposed AndAlso (oStatus.Controls("btnStop").Text = "停止" Or oStatus.Controls("btnStop").Text = "Stop") And Now < dEnd
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         Loop
@@ -36,6 +36,38 @@ Public Class DownLoadStatusTests
         Assert.Contains("TargetPath=" & sFolder & "\TSServicePOS.exe", File.ReadAllLines(sDesktop & "/TallaZo POS.NET.Lnk"))
         CType(oStatus.Controls("btnStop"), Button).PerformClick()
         Assert.True(oStatus.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub RefusesWithoutPermission()
+        Dim sList As String = Application.StartupPath & "/SpermitStationAcc.xml"
+        Dim sSaved As String = File.ReadAllText(sList)
+        ' Answers the window's message boxes, keeping their titles, and keeps errors raised in its Load.
+        Dim sCaptions As New List(Of String)
+        Dim oTimer As New Timer With {.Interval = 50, .Enabled = True}
+        AddHandler oTimer.Tick, Sub()
+                                    For Each oForm As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                        If oForm.Modal Then sCaptions.Add(oForm.Text) : oForm.Close()
+                                    Next
+                                End Sub
+        Dim oErrors As New List(Of Exception)
+        Dim oOnError As Threading.ThreadExceptionEventHandler = Sub(o, e) oErrors.Add(e.Exception)
+        AddHandler Application.ThreadException, oOnError
+        Try
+            ' A missing list, then a list without this machine: the window closes and installs nothing.
+            File.Delete(sList)
+            Dim sFolder As String = PNewFolder("1000004101")
+            Assert.True(PRun(sFolder, 1, 80008, 1000000012).IsDisposed)
+            File.WriteAllText(sList, sSaved.Replace("</NewDataSet>", "<SpermitStationAcc><JMachineID>0</JMachineID></SpermitStationAcc></NewDataSet>"))
+            Assert.True(PRun(sFolder, 1, 80008, 1000000012).IsDisposed)
+            Assert.Equal({"提示"}, sCaptions)
+            Assert.False(File.Exists(sFolder & "/TSServicePOS.exe"))
+            Assert.Empty(oErrors)
+        Finally
+            RemoveHandler Application.ThreadException, oOnError
+            oTimer.Dispose()
+            File.WriteAllText(sList, sSaved)
+        End Try
     End Sub
 
     <Fact>

@@ -38,17 +38,17 @@ Public Class TransDownLoad
             ' A name that resolves outside Upgrade, or a file that is missing, yields Nothing and
             ' leaves iTotalByte unchanged.
             If PInBaseFolder(Application.StartupPath & "\Upgrade\", strFile) AndAlso File.Exists(strFile) Then
-                Dim FS As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.Read)
-                ' A file longer than Integer.MaxValue bytes (about 2 GB) makes this conversion
-                ' throw, and the Catch turns that into Nothing.
-                Dim iLng As Integer = CType(FS.Length, Integer)
-                ' iTotalByte is set before the read, so if the read then throws, it keeps the
-                ' length while the result is Nothing; callers should test the array.
-                iTotalByte = iLng
-                Dim bin As New BinaryReader(FS)
-                arByte = bin.ReadBytes(iLng)
-                bin.Close()
-                FS.Close()
+                Using FS As New FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.Read)
+                    ' A file longer than Integer.MaxValue bytes (about 2 GB) makes this conversion
+                    ' throw, and the Catch turns that into Nothing.
+                    Dim iLng As Integer = CType(FS.Length, Integer)
+                    ' iTotalByte is set before the read, so if the read then throws, it keeps the
+                    ' length while the result is Nothing; callers should test the array.
+                    iTotalByte = iLng
+                    Dim bin As New BinaryReader(FS)
+                    arByte = bin.ReadBytes(iLng)
+                    bin.Close()
+                End Using
             End If
         Catch ex As Exception
             ' Any exception here is swallowed and reported only as a Nothing result.

@@ -49,31 +49,31 @@ Public Class DownLoadFile
 
     Private Sub PUnZipSharpZipFile(ByVal sFilePath As String)
         Dim sFileName As String = sFilePath & "\Mysetup.zip" '文件名称
-        Dim stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(sFileName)) 'ZipInputStream
-        Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
-        While Not IsNothing(Entry) = True
-            Dim Data As Integer = 4096
-            Dim bData() As Byte = New Byte(Data) {}
-            'Create a file stream to the output file.
-            Dim sOutPath As String = PGetEntryPath(sFilePath, Entry.Name)
-            If sOutPath IsNot Nothing Then
-                Dim readStream As FileStream = File.Create(sOutPath)
-                While True
-                    Data = stream.Read(bData, 0, bData.Length)
-                    If Data > 0 Then
-                        readStream.Write(bData, 0, Data)
-                    Else
-                        Exit While
-                    End If
-                End While
-                'Close the output file.
-                readStream.Close()
-            End If
+        Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(sFileName)) 'ZipInputStream
+            Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
+            While Not IsNothing(Entry) = True
+                Dim Data As Integer = 4096
+                Dim bData() As Byte = New Byte(Data) {}
+                'Create a file stream to the output file.
+                Dim sOutPath As String = PGetEntryPath(sFilePath, Entry.Name)
+                If sOutPath IsNot Nothing Then
+                    Using readStream As FileStream = File.Create(sOutPath)
+                        While True
+                            Data = stream.Read(bData, 0, bData.Length)
+                            If Data > 0 Then
+                                readStream.Write(bData, 0, Data)
+                            Else
+                                Exit While
+                            End If
+                        End While
+                        'Close the output file.
+                    End Using
+                End If
 
-            'Get the next entry from the zip file.
-            Entry = stream.GetNextEntry
-        End While
-        stream.Close()
+                'Get the next entry from the zip file.
+                Entry = stream.GetNextEntry
+            End While
+        End Using
     End Sub
 
     Private Shared Function PGetEntryPath(ByVal sFilePath As String, ByVal sEntryName As String) As String
@@ -86,28 +86,28 @@ Public Class DownLoadFile
     End Function
 
     Private Sub PUnZipSharpZipFile(ByVal sFilePath As String, ByVal oSteam As Stream, ByVal sFileName As String)
-        Dim stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(oSteam) 'ZipInputStream
-        Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
-        While Not IsNothing(Entry) = True
-            Dim Data As Integer = 4096
-            Dim bData() As Byte = New Byte(Data) {}
-            'Create a file stream to the output file.
-            Dim readStream As FileStream = File.Create(sFilePath & "\" & sFileName)
-            While True
-                Data = stream.Read(bData, 0, bData.Length)
-                If Data > 0 Then
-                    readStream.Write(bData, 0, Data)
-                Else
-                    Exit While
-                End If
-            End While
-            'Close the output file.
-            readStream.Close()
+        Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(oSteam) 'ZipInputStream
+            Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
+            While Not IsNothing(Entry) = True
+                Dim Data As Integer = 4096
+                Dim bData() As Byte = New Byte(Data) {}
+                'Create a file stream to the output file.
+                Using readStream As FileStream = File.Create(sFilePath & "\" & sFileName)
+                    While True
+                        Data = stream.Read(bData, 0, bData.Length)
+                        If Data > 0 Then
+                            readStream.Write(bData, 0, Data)
+                        Else
+                            Exit While
+                        End If
+                    End While
+                    'Close the output file.
+                End Using
 
-            'Get the next entry from the zip file.
-            Entry = stream.GetNextEntry
-        End While
-        stream.Close()
+                'Get the next entry from the zip file.
+                Entry = stream.GetNextEntry
+            End While
+        End Using
     End Sub
 
     Private Sub PUnBZip2SharpZipFile(ByVal sFilePath As String, ByVal oSteam As Stream, ByVal sFileName As String)

@@ -50,6 +50,7 @@ Public Class DownLoadStatus
             sFile2 = "SpermitStationAcc.xml"
             If DownLoadFile.PChkMacID(sFile1) Is Nothing Or DownLoadFile.PChkMacID(sFile2) Is Nothing Then
                 Me.Close()
+                Exit Sub
             End If
             If DownLoadFile.PChkMacID(sFile1).Tables(0).Rows.Count > 0 Or DownLoadFile.PChkMacID(sFile2).Tables(0).Rows.Count > 0 Then
                 dcMac = DownLoadFile.PChkMacID(sFile1).Tables(0).Select("JMachineID =" & iMachineCode)
@@ -57,6 +58,7 @@ Public Class DownLoadStatus
                 If dcMac.Length < 1 Or dcMacAcc.Length < 1 Then
                     MsgBox("你无权访问启网服务器．请在服务器中的'工作站访问权限设置'添加本机器号．本程序即将关闭!本机的机器号是:" & iMachineCode, MsgBoxStyle.Information, "提示")
                     Me.Close()
+                    Exit Sub
                 End If
             End If
             PSetEnglish()
@@ -79,12 +81,13 @@ Public Class DownLoadStatus
         Dim rect As New Rectangle(0, 0, 0, 0)
 
         If Me.ClientRectangle <> rect Then
-            Dim lgb As New LinearGradientBrush( _
-                       Me.ClientRectangle, _
-                       Color.FromArgb(252, 252, 254), _
-                       Color.FromArgb(236, 233, 216), _
-                       45)
-            e.Graphics.FillRectangle(lgb, Me.ClientRectangle)
+            Using lgb As New LinearGradientBrush( _
+                           Me.ClientRectangle, _
+                           Color.FromArgb(252, 252, 254), _
+                           Color.FromArgb(236, 233, 216), _
+                           45)
+                e.Graphics.FillRectangle(lgb, Me.ClientRectangle)
+            End Using
         End If
     End Sub
 
@@ -95,20 +98,22 @@ Public Class DownLoadStatus
         If iFunctionID = 0 Then
             sDllFile = sFilePath & "\FastReport3.dll"
             If File.Exists(sDllFile) Then
-                System.Diagnostics.Process.Start("regsvr32.exe", "/s """ & sDllFile & """")
+                System.Diagnostics.Process.Start("regsvr32.exe", "/s """ & sDllFile & """").Dispose()
             End If
 
             If File.Exists(sFilePath & "\Caspol.exe") Then
-                Dim p_process As New Process()
-                p_process.StartInfo = New ProcessStartInfo(sFilePath & "\caspol.exe", " -q -u -ag All_Code -url """ & sFilePath & "\ExcelPrint\ExcelWorkbook.dll"" FullTrust -n myExcelApp")
-                p_process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                p_process.Start()
+                Using p_process As New Process()
+                    p_process.StartInfo = New ProcessStartInfo(sFilePath & "\caspol.exe", " -q -u -ag All_Code -url """ & sFilePath & "\ExcelPrint\ExcelWorkbook.dll"" FullTrust -n myExcelApp")
+                    p_process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    p_process.Start()
+                End Using
             End If
             If File.Exists(sFilePath & "\ExcelPrint\ExcelStyle.exe") Then
-                Dim p_process As New Process()
-                p_process.StartInfo = New ProcessStartInfo(sFilePath & "\ExcelPrint\ExcelStyle.exe")
-                p_process.Start()
-                p_process.WaitForExit()
+                Using p_process As New Process()
+                    p_process.StartInfo = New ProcessStartInfo(sFilePath & "\ExcelPrint\ExcelStyle.exe")
+                    p_process.Start()
+                    p_process.WaitForExit()
+                End Using
                 Dim p_di1 As New DirectoryInfo(Application.StartupPath & "\ExcelPrint")
                 If Not p_di1.Exists Then p_di1.Create()
                 Dim p_di2 As New DirectoryInfo(sFilePath & "\ExcelPrint")
@@ -124,10 +129,11 @@ Public Class DownLoadStatus
         End If
         If iFunctionID = 80013 Then
             If File.Exists(sFilePath & "\Caspol.exe") Then
-                Dim p_process As New Process()
-                p_process.StartInfo = New ProcessStartInfo(sFilePath & "\caspol.exe", " -q -u -ag All_Code -url """ & sFilePath & "\ExcelPrint\ExcelWorkbook.dll"" FullTrust -n myExcelApp")
-                p_process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                p_process.Start()
+                Using p_process As New Process()
+                    p_process.StartInfo = New ProcessStartInfo(sFilePath & "\caspol.exe", " -q -u -ag All_Code -url """ & sFilePath & "\ExcelPrint\ExcelWorkbook.dll"" FullTrust -n myExcelApp")
+                    p_process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    p_process.Start()
+                End Using
             End If
         End If
         Me.Close()
@@ -331,7 +337,6 @@ lblNext1:
 
         Dim bCheck As Boolean = True
         Dim iMachineCode As Integer
-        Dim strReader As StreamReader
         Dim oStatus As StatusForm = Nothing
         Try
             Dim sLoadingMsg As String
@@ -342,9 +347,9 @@ lblNext1:
             End If
             oStatus = New StatusForm
             oStatus.Show(sLoadingMsg)
-            strReader = New StreamReader(sFilePath & "\AStationPara.dat")
-            iMachineCode = strReader.ReadLine
-            strReader.Close()
+            Using strReader As New StreamReader(sFilePath & "\AStationPara.dat")
+                iMachineCode = strReader.ReadLine
+            End Using
             Dim oIPPort As New IPPort
             oIPPort.sPath = sFilePath
             sIP = oIPPort.PClientLogin(iMachineCode)

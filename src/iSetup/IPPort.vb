@@ -61,6 +61,7 @@ Public Class IPPort
         Dim i As Integer
         Dim i1 As Integer
         Dim i2 As Integer
+        bLocal = False
         Try
             Dim stream As New StreamReader(sPath & "\AStationPara.dat")
             ' Only the second line holds data; the first is skipped.

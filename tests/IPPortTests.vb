@@ -28,9 +28,9 @@ Public Class IPPortTests
     <Fact>
     Public Sub UnitIDCheckDigits()
         Dim oIPPort As New IPPort
-        Assert.True(oIPPort.PCheckkUnitID(1000004100))
-        Assert.False(oIPPort.PCheckkUnitID(1000004101))
-        Assert.False(oIPPort.PCheckkUnitID(999999999))
+        Assert.True(oIPPort.PCheckUnitID(1000004100))
+        Assert.False(oIPPort.PCheckUnitID(1000004101))
+        Assert.False(oIPPort.PCheckUnitID(999999999))
     End Sub
 
     <Fact>

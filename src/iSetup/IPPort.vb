@@ -43,7 +43,7 @@ Public Class IPPort
     End Function
     Private Sub PChkClientID(ByVal sUnitID As String)
         ' CInt sits outside the Try, so a non-numeric or out-of-range ID raises to the caller.
-        If Me.PCheckkUnitID(CInt(sUnitID)) Then
+        If Me.PCheckUnitID(CInt(sUnitID)) Then
             Try
                 RetDataset = oTSStartup.PChkClientID(CInt(sUnitID))
             Catch myException As Exception
@@ -133,7 +133,7 @@ Public Class IPPort
         str = PSetPassNumber(strCode)
         PGetPassNumber = str
     End Function
-    Public Function PCheckkUnitID(ByVal iUnitID As Integer) As Boolean
+    Public Function PCheckUnitID(ByVal iUnitID As Integer) As Boolean
         Dim str As String
         Dim str1 As String
         Dim str2 As String
@@ -145,7 +145,7 @@ Public Class IPPort
         ' Only 10-digit IDs pass. Digits 7-8 must equal (last two + (first six + 67) * 23) mod
         ' 100. For example, 1000004100 passes: (0 + 100067 * 23) mod 100 = 41.
         If iUnitID < 1000000000 Then
-            PCheckkUnitID = False
+            PCheckUnitID = False
             Exit Function
         End If
         str = CStr(iUnitID)
@@ -157,9 +157,9 @@ Public Class IPPort
         n2 = CInt(str3)
         n3 = CInt(str2)
         If n2 = (n3 + (n1 + 67) * 23) Mod 100 Then
-            PCheckkUnitID = True
+            PCheckUnitID = True
         Else
-            PCheckkUnitID = False
+            PCheckUnitID = False
         End If
     End Function
     Private Sub PReadIPFromXML()

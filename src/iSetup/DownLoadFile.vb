@@ -34,8 +34,8 @@ Public Class DownLoadFile
                 iReturn = -1
                 Return iReturn
             End If
-            Dim oSteam As New MemoryStream(oStreamFile)
-            Call PUnBZip2SharpZipFile(sFilePath, oSteam, sFileName) '解压文件
+            Dim oStream As New MemoryStream(oStreamFile)
+            Call PUnBZip2SharpZipFile(sFilePath, oStream, sFileName) '解压文件
 
         Catch ex As Exception
             iReturn = -1
@@ -51,17 +51,17 @@ Public Class DownLoadFile
         Dim sFileName As String = sFilePath & "\Mysetup.zip" '文件名称
         Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(sFileName)) 'ZipInputStream
             Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
-            While Not IsNothing(Entry) = True
+            While Entry IsNot Nothing
                 Dim Data As Integer = 4096
                 Dim bData() As Byte = New Byte(Data) {}
                 'Create a file stream to the output file.
                 Dim sOutPath As String = PGetEntryPath(sFilePath, Entry.Name)
                 If sOutPath IsNot Nothing Then
-                    Using readStream As FileStream = File.Create(sOutPath)
+                    Using writeStream As FileStream = File.Create(sOutPath)
                         While True
                             Data = stream.Read(bData, 0, bData.Length)
                             If Data > 0 Then
-                                readStream.Write(bData, 0, Data)
+                                writeStream.Write(bData, 0, Data)
                             Else
                                 Exit While
                             End If
@@ -85,18 +85,18 @@ Public Class DownLoadFile
         Return sTarget
     End Function
 
-    Private Sub PUnZipSharpZipFile(ByVal sFilePath As String, ByVal oSteam As Stream, ByVal sFileName As String)
-        Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(oSteam) 'ZipInputStream
+    Private Sub PUnZipSharpZipFile(ByVal sFilePath As String, ByVal oStream As Stream, ByVal sFileName As String)
+        Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(oStream) 'ZipInputStream
             Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
-            While Not IsNothing(Entry) = True
+            While Entry IsNot Nothing
                 Dim Data As Integer = 4096
                 Dim bData() As Byte = New Byte(Data) {}
                 'Create a file stream to the output file.
-                Using readStream As FileStream = File.Create(sFilePath & "\" & sFileName)
+                Using writeStream As FileStream = File.Create(sFilePath & "\" & sFileName)
                     While True
                         Data = stream.Read(bData, 0, bData.Length)
                         If Data > 0 Then
-                            readStream.Write(bData, 0, Data)
+                            writeStream.Write(bData, 0, Data)
                         Else
                             Exit While
                         End If
@@ -110,15 +110,15 @@ Public Class DownLoadFile
         End Using
     End Sub
 
-    Private Sub PUnBZip2SharpZipFile(ByVal sFilePath As String, ByVal oSteam As Stream, ByVal sFileName As String)
+    Private Sub PUnBZip2SharpZipFile(ByVal sFilePath As String, ByVal oStream As Stream, ByVal sFileName As String)
         If sFileName = "ExcelStyle.exe" Or sFileName = "ExcelWorkbook.dll" Or sFileName = "Template.xls" Then
             Dim oDri As New DirectoryInfo(sFilePath & "\ExcelPrint")
             If oDri.Exists = False Then
                 oDri.Create()
             End If
-            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\ExcelPrint\" & sFileName), True) '使用BZip2解压文件
+            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oStream, File.Create(sFilePath & "\ExcelPrint\" & sFileName), True) '使用BZip2解压文件
         Else
-            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oSteam, File.Create(sFilePath & "\" & sFileName), True) '使用BZip2解压文件
+            ICSharpCode.SharpZipLib.BZip2.BZip2.Decompress(oStream, File.Create(sFilePath & "\" & sFileName), True) '使用BZip2解压文件
         End If
 
     End Sub
@@ -130,12 +130,12 @@ Public Class DownLoadFile
             iFuncID = 80013
         End If
         Try
-            Dim objManagementClass As System.Management.ManagementObjectSearcher
+            Dim objSearcher As System.Management.ManagementObjectSearcher
             Dim strCode As String
             Dim objMgmt As System.Management.ManagementObject
-            objManagementClass = New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration")
+            objSearcher = New ManagementObjectSearcher("SELECT * FROM Win32_NetworkAdapterConfiguration")
             strCode = Nothing
-            For Each objMgmt In objManagementClass.Get()
+            For Each objMgmt In objSearcher.Get()
                 If IsDBNull(objMgmt("MACAddress")) = False Then
                     If objMgmt("MACAddress") <> "" Then
                         If objMgmt("IPEnabled") = True Then

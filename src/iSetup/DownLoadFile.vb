@@ -15,9 +15,7 @@ Public Class DownLoadFile
         End If
     End Sub
     Public Function PChkConnect() As Boolean
-        Dim bReturn As Boolean = False
-        bReturn = objTransDownLoad.PChkConnect()
-        Return bReturn
+        Return objTransDownLoad.PChkConnect()
     End Function
 
     Public Function PRecStreamAndZipFile(ByVal iFunctionID As Integer, ByVal sFilePath As String, ByVal sFileName As String) As Integer

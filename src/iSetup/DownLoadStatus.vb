@@ -196,7 +196,7 @@ Public Class DownLoadStatus
                             sLnkFromAppName = "TallaZo POS.NET"
                     End Select
                 End If
-                If CDbl(Microsoft.VisualBasic.Right(iUserCode, 1)) = 2 Then '远程店
+                If Microsoft.VisualBasic.Right(iUserCode, 1) = "2" Then '远程店
                     sAppName = "TSServicePOS.exe"
                 Else
                     sAppName = "TSPOS.EXE"

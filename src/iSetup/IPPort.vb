@@ -129,9 +129,7 @@ Public Class IPPort
         End Select
     End Function
     Public Function PGetPassNumber(ByVal strCode As String) As String
-        Dim str As String
-        str = PSetPassNumber(strCode)
-        PGetPassNumber = str
+        PGetPassNumber = PSetPassNumber(strCode)
     End Function
     Public Function PCheckUnitID(ByVal iUnitID As Integer) As Boolean
         Dim str As String

@@ -347,12 +347,12 @@ Public Class TransDownLoad
     Public Function PChkMacCode(ByVal FileName As String) As System.Data.DataSet
         ' Loads the client list named by FileName from the startup folder, or returns Nothing if
         ' the file is absent or resolves outside that folder.
-        Dim aStr As New System.Data.DataSet
+        Dim dsList As New System.Data.DataSet
         If PInBaseFolder(Application.StartupPath, Application.StartupPath & "\" & FileName) AndAlso File.Exists(Application.StartupPath & "\" & FileName) = True Then
             ' ReadSchema applies an inline schema if the file carries one. Errors from ReadXml are
             ' not caught here and reach the caller.
-            aStr.ReadXml(Application.StartupPath & "\" & FileName, System.Data.XmlReadMode.ReadSchema)
-            Return aStr
+            dsList.ReadXml(Application.StartupPath & "\" & FileName, System.Data.XmlReadMode.ReadSchema)
+            Return dsList
         Else
             Return Nothing
         End If

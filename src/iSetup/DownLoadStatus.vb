@@ -224,14 +224,14 @@ Public Class DownLoadStatus
                 End If
                 sAppName = "TSACC.EXE"
         End Select
-        Dim CaminoPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\\" & sLnkFromAppName & ".Lnk"
+        Dim sLnkPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\" & sLnkFromAppName & ".Lnk"
 
-        If File.Exists(CaminoPath) Then
-            File.Delete(CaminoPath)
+        If File.Exists(sLnkPath) Then
+            File.Delete(sLnkPath)
         End If
         Try
             Dim wsh As Object = CreateObject("WScript.Shell")
-            Dim shortcut As Object = wsh.CreateShortcut(CaminoPath)
+            Dim shortcut As Object = wsh.CreateShortcut(sLnkPath)
             shortcut.TargetPath = sPath & "\" & sAppName
             shortcut.Description = sLnkFromAppName
             shortcut.IconLocation = sPath & "\" & sAppName

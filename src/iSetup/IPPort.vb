@@ -161,12 +161,12 @@ Public Class IPPort
         End If
     End Function
     Private Sub PReadIPFromXML()
-        Dim sPath As String
-        sPath = Me.sPath & "\PConnectInfo.XML"
+        Dim sFile As String
+        sFile = Me.sPath & "\PConnectInfo.XML"
         Dim ds As New DataSet
         Dim dr As DataRow
         Try
-            ds.ReadXml(sPath, XmlReadMode.ReadSchema)
+            ds.ReadXml(sFile, XmlReadMode.ReadSchema)
             ' Rows are matched by JConnectItem, and a later duplicate overwrites an earlier one.
             ' Errors leave both values unchanged.
             For Each dr In ds.Tables(0).Rows

@@ -50,16 +50,16 @@ Public Class DownLoadFile
         Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(File.OpenRead(sFileName)) 'ZipInputStream
             Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
             While Entry IsNot Nothing
-                Dim Data As Integer = 4096
-                Dim bData() As Byte = New Byte(Data) {}
+                Dim iRead As Integer = 4096
+                Dim bData() As Byte = New Byte(iRead) {}
                 'Create a file stream to the output file.
                 Dim sOutPath As String = PGetEntryPath(sFilePath, Entry.Name)
                 If sOutPath IsNot Nothing Then
                     Using writeStream As FileStream = File.Create(sOutPath)
                         While True
-                            Data = stream.Read(bData, 0, bData.Length)
-                            If Data > 0 Then
-                                writeStream.Write(bData, 0, Data)
+                            iRead = stream.Read(bData, 0, bData.Length)
+                            If iRead > 0 Then
+                                writeStream.Write(bData, 0, iRead)
                             Else
                                 Exit While
                             End If
@@ -87,14 +87,14 @@ Public Class DownLoadFile
         Using stream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(oStream) 'ZipInputStream
             Dim Entry As ICSharpCode.SharpZipLib.Zip.ZipEntry = stream.GetNextEntry()
             While Entry IsNot Nothing
-                Dim Data As Integer = 4096
-                Dim bData() As Byte = New Byte(Data) {}
+                Dim iRead As Integer = 4096
+                Dim bData() As Byte = New Byte(iRead) {}
                 'Create a file stream to the output file.
                 Using writeStream As FileStream = File.Create(sFilePath & "\" & sFileName)
                     While True
-                        Data = stream.Read(bData, 0, bData.Length)
-                        If Data > 0 Then
-                            writeStream.Write(bData, 0, Data)
+                        iRead = stream.Read(bData, 0, bData.Length)
+                        If iRead > 0 Then
+                            writeStream.Write(bData, 0, iRead)
                         Else
                             Exit While
                         End If

@@ -14,7 +14,7 @@ Public Class DownLoadStatus
     Public iUserCode As Integer
 
     Private sIP, sPort As String
-    Private iUpdateID As Integer = 1   '是否更新
+    Private iUpdateResult As Integer = 1   '上一个文件的下载结果: 1 成功, -1 失败
     Public sVersion As String
     Private oDownLoad As DownLoadFile
     Private iMachineCode As Integer
@@ -264,17 +264,17 @@ Public Class DownLoadStatus
                 lblFileMsg.Text = "Update file: " & sCurFileName
             End If
 
-            Select Case iUpdateID
+            Select Case iUpdateResult
                 Case 1
-                    iUpdateID = oDownLoad.PRecStreamAndZipFile(iFunctionID, sFilePath, sCurFileName)
-                    If iUpdateID = 1 Then
+                    iUpdateResult = oDownLoad.PRecStreamAndZipFile(iFunctionID, sFilePath, sCurFileName)
+                    If iUpdateResult = 1 Then
                         iFileIndex = iFileIndex + 1
                     End If
                     pgbCurrent.Value = iFileIndex
                     tmeUpdate.Enabled = True
                 Case -1
-                    iUpdateID = oDownLoad.PRecStreamAndZipFile(iFunctionID, sFilePath, sCurFileName)
-                    If iUpdateID = 1 Then
+                    iUpdateResult = oDownLoad.PRecStreamAndZipFile(iFunctionID, sFilePath, sCurFileName)
+                    If iUpdateResult = 1 Then
                         iFileIndex = iFileIndex + 1
                         pgbCurrent.Value = iFileIndex
                         tmeUpdate.Enabled = True
